@@ -37,7 +37,6 @@ Partial Class Form1
         '
         'Button1
         '
-        Me.Button1.Enabled = False
         Me.Button1.Location = New System.Drawing.Point(65, 48)
         Me.Button1.Name = "Button1"
         Me.Button1.Size = New System.Drawing.Size(75, 23)
@@ -56,7 +55,6 @@ Partial Class Form1
         '
         'Button3
         '
-        Me.Button3.Enabled = False
         Me.Button3.Location = New System.Drawing.Point(65, 77)
         Me.Button3.Name = "Button3"
         Me.Button3.Size = New System.Drawing.Size(75, 23)
@@ -66,7 +64,6 @@ Partial Class Form1
         '
         'TextBox1
         '
-        Me.TextBox1.Enabled = False
         Me.TextBox1.Location = New System.Drawing.Point(66, 120)
         Me.TextBox1.Name = "TextBox1"
         Me.TextBox1.Size = New System.Drawing.Size(100, 20)
@@ -74,7 +71,6 @@ Partial Class Form1
         '
         'TextBox2
         '
-        Me.TextBox2.Enabled = False
         Me.TextBox2.Location = New System.Drawing.Point(65, 146)
         Me.TextBox2.Multiline = True
         Me.TextBox2.Name = "TextBox2"
@@ -83,7 +79,6 @@ Partial Class Form1
         '
         'TextBox3
         '
-        Me.TextBox3.Enabled = False
         Me.TextBox3.Location = New System.Drawing.Point(181, 120)
         Me.TextBox3.Name = "TextBox3"
         Me.TextBox3.Size = New System.Drawing.Size(100, 20)

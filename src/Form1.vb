@@ -26,9 +26,7 @@ Public Class Form1
         Dim s As String = sr.ReadLine
         sw.WriteLine(s)
         s = sr.ReadLine
-        ' In VB an empty string equals vbNullString, so an empty line ends the copy just as end of
-        ' file does.
-        Do Until s = vbNullString
+        Do Until s Is Nothing
             parserow(s)
             sw.WriteLine(s)
             s = sr.ReadLine
@@ -141,7 +139,7 @@ Public Class Form1
         Else
             spos = s.IndexOf("<", 1)
             If spos > 0 Then
-                strPart = "<"
+                strPart = "&lt;"
             End If
         End If
         s = s.Substring(0, spos) + strPart + s.Substring(spos + 1)
@@ -178,8 +176,7 @@ Public Class Form1
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
         Try
-            ' Every click reads into the same dataset, so rows accumulate and Button4 would insert
-            ' them again.
+            ds = New DataSet
             ds.ReadXml("D:\EDK_Files\IL_Daten\Demo_Partnerstamm.xml")
             MsgBox(ds.Tables.Count)
         Catch ex As Exception
@@ -194,16 +191,16 @@ Public Class Form1
         Dim s As String
         Dim i As Integer
         TextBox2.Text = ""
-        i = 1
+        i = 0
         s = sr.ReadLine
-        ' The first line read counts as 2. Lines from TextBox1 up to TextBox3 + 1 are shown, and a
+        ' The first line is line 1. Lines from TextBox1 up to TextBox3 are shown, and a
         ' non-numeric box raises InvalidCastException.
-        Do Until s = vbNullString
+        Do Until s Is Nothing
             i = i + 1
             If i >= TextBox1.Text Then
                 TextBox2.Text = TextBox2.Text + vbCrLf + s
             End If
-            If i > TextBox3.Text Then
+            If i >= TextBox3.Text Then
                 sr.Close()
                 Exit Sub
             End If
@@ -222,7 +219,7 @@ Public Class Form1
     End Sub
 
     Sub update_il_Partner_Adresse()
-        Dim cs As String = "data source=dbhost.example;initial catalog=edoka;integrated security=SSPI;persist security info=false;workstation id=;packet size=4096;user id=sa;password=<password>"
+        Dim cs As String = ConfigurationManager.ConnectionStrings("edoka").ConnectionString
         Dim cn As New SqlClient.SqlConnection(cs)
 
         Dim dt As New DataTable
@@ -248,7 +245,7 @@ Public Class Form1
     End Sub
 
     Sub update_il_Partner()
-        Dim cs As String = "data source=dbhost.example;initial catalog=edoka;integrated security=SSPI;persist security info=false;workstation id=;packet size=4096;user id=sa;password=<password>"
+        Dim cs As String = ConfigurationManager.ConnectionStrings("edoka").ConnectionString
         Dim cn As New SqlClient.SqlConnection(cs)
 
         Dim dt As New DataTable
@@ -274,7 +271,7 @@ Public Class Form1
     End Sub
 
     Sub update_il_Adressen()
-        Dim cs As String = "data source=dbhost.example;initial catalog=edoka;integrated security=SSPI;persist security info=false;workstation id=;packet size=4096;user id=sa;password=<password>"
+        Dim cs As String = ConfigurationManager.ConnectionStrings("edoka").ConnectionString
         Dim cn As New SqlClient.SqlConnection(cs)
 
         Dim dt As New DataTable
@@ -299,7 +296,7 @@ Public Class Form1
 
 
     Sub update_IL_Personenbeziehung()
-        Dim cs As String = "data source=dbhost.example;initial catalog=edoka;integrated security=SSPI;persist security info=false;workstation id=;packet size=4096;user id=sa;password=<password>"
+        Dim cs As String = ConfigurationManager.ConnectionStrings("edoka").ConnectionString
         Dim cn As New SqlClient.SqlConnection(cs)
 
         Dim dt As New DataTable
