@@ -114,41 +114,52 @@ Public Class Form1
             File.Copy(filepath, sExt, True)
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Throw
         End Try
 
         ' Opening the writer truncates filepath, so the copy to sExt must come first; all reading
-        ' is done from that copy.
+        ' is done from that copy, and any failure below puts the copy back.
         sw = New StreamWriter(filepath)
-        'auto-flush
-        sw.AutoFlush = True
-        sr = New StreamReader(sExt)
-        Dim k As Long = 0
-        Dim s As String
-        ' XmlException line numbers start at 1, so linenumber - 1 lines are copied unchanged.
-        Do While k < (linenumber - 1)
+        Try
+            'auto-flush
+            sw.AutoFlush = True
+            sr = New StreamReader(sExt)
+            Dim k As Long = 0
+            Dim s As String
+            ' XmlException line numbers start at 1, so linenumber - 1 lines are copied unchanged.
+            Do While k < (linenumber - 1)
+                s = sr.ReadLine
+                sw.WriteLine(s)
+                k = k + 1
+            Loop
+            Dim spos As Integer
             s = sr.ReadLine
-            sw.WriteLine(s)
-            k = k + 1
-        Loop
-        Dim spos As Integer
-        s = sr.ReadLine
-        spos = s.IndexOf("&")
-        ' Only the first "&" on the line is replaced, and a match in column 0 is not counted.
-        If spos > 0 Then
-            strPart = "&amp;"
-        Else
-            spos = s.IndexOf("<", 1)
+            ' Only the first "&" on the line that starts no entity is replaced, and a match in column 0
+            ' is not counted (a failed Match has Index 0 too). A "<" is looked for after the line's
+            ' indent and the "<" of its own tag.
+            spos = Regex.Match(s, "&(?!(amp|lt|gt|quot|apos|#[0-9]+|#x[0-9a-fA-F]+);)").Index
             If spos > 0 Then
-                strPart = "&lt;"
+                strPart = "&amp;"
+            Else
+                spos = s.IndexOf("<", s.Length - s.TrimStart().Length + 1)
+                If spos > 0 Then
+                    strPart = "&lt;"
+                End If
             End If
-        End If
-        s = s.Substring(0, spos) + strPart + s.Substring(spos + 1)
+            ' A line with nothing to replace leaves spos at -1, and Substring throws.
+            s = s.Substring(0, spos) + strPart + s.Substring(spos + 1)
 
-        sw.WriteLine(s)
+            sw.WriteLine(s)
 
-        s = sr.ReadToEnd
+            s = sr.ReadToEnd
 
-        sw.WriteLine(s)
+            sw.WriteLine(s)
+        Catch
+            sr?.Close()
+            sw.Close()
+            File.Copy(sExt, filepath, True)
+            Throw
+        End Try
         'clean up
         sr.Close()
         sr = Nothing
@@ -194,18 +205,22 @@ Public Class Form1
         i = 0
         s = sr.ReadLine
         ' The first line is line 1. Lines from TextBox1 up to TextBox3 are shown, and a
-        ' non-numeric box raises InvalidCastException.
-        Do Until s Is Nothing
-            i = i + 1
-            If i >= TextBox1.Text Then
-                TextBox2.Text = TextBox2.Text + vbCrLf + s
-            End If
-            If i >= TextBox3.Text Then
-                sr.Close()
-                Exit Sub
-            End If
-            s = sr.ReadLine
-        Loop
+        ' non-numeric box shows the InvalidCastException's message.
+        Try
+            Do Until s Is Nothing
+                i = i + 1
+                If i >= TextBox1.Text Then
+                    TextBox2.Text = TextBox2.Text + vbCrLf + s
+                End If
+                If i >= TextBox3.Text Then
+                    sr.Close()
+                    Exit Sub
+                End If
+                s = sr.ReadLine
+            Loop
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
         sr.Close()
     End Sub
 
@@ -321,9 +336,13 @@ Public Class Form1
 
     Private Sub btnShowINGrid_Click(sender As Object, e As EventArgs) Handles btnShowINGrid.Click
         DataGridView1.DataSource = Nothing
-        ' A non-numeric value or an index beyond ds.Tables.Count raises an exception.
-        Dim tblNumber As Integer = CInt(txtTableNo.Text)
-        DataGridView1.DataSource = ds.Tables(tblNumber)
-        MsgBox(ds.Tables(tblNumber).Rows.Count)
+        ' A non-numeric value or an index beyond ds.Tables.Count shows the exception's message.
+        Try
+            Dim tblNumber As Integer = CInt(txtTableNo.Text)
+            DataGridView1.DataSource = ds.Tables(tblNumber)
+            MsgBox(ds.Tables(tblNumber).Rows.Count)
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
     End Sub
 End Class

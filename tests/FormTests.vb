@@ -40,6 +40,11 @@ Public MustInherit Class FormTest
 
     ''' <summary>Clicks a button and closes the message box that the click opens; returns its message, or Nothing.</summary>
     Protected Function Click(button As String) As String
+        Return Answer(AddressOf CType(Window.Controls(button), Button).PerformClick)
+    End Function
+
+    ''' <summary>Runs an action on the form's thread and closes the message box that it opens; returns its message, or Nothing.</summary>
+    Protected Function Answer(action As Action) As String
         Dim message As String = Nothing
         Dim closer As New Timer With {.Interval = 50}
         AddHandler closer.Tick, Sub()
@@ -49,7 +54,7 @@ Public MustInherit Class FormTest
                                     Next
                                 End Sub
         closer.Start()
-        CType(Window.Controls(button), Button).PerformClick()
+        action()
         closer.Dispose()
         Return message
     End Function
@@ -114,11 +119,26 @@ Public Class FileJobs
     <Fact>
     Public Sub LoadXMLDocRepairsABareAmpersandAndLessThan()
         Dim export = Muster & "BNK020L_SMPB_EDOKA_ADDR_FULL_20140627153241"
-        File.WriteAllLines(export & ".xml", {"<?xml version=""1.0"" encoding=""utf-8""?>", "<Adressen>", "<Name>Müller & Co</Name>", "<Name>A<B</Name>", "</Adressen>"})
+        File.WriteAllLines(export & ".xml", {"<?xml version=""1.0"" encoding=""utf-8""?>", "<Adressen>", "<Name>Müller & Co</Name>", "  <Name>A<B</Name>", "<Name>A &amp; B & C</Name>", "</Adressen>"})
         Dim load = Task.Run(AddressOf Window.LoadXMLDoc)
         Assert.True(load.Wait(30000), "LoadXMLDoc did not end")
-        Assert.Equal({"Müller & Co", "A<B"}, load.Result.GetElementsByTagName("Name").Cast(Of XmlNode).Select(Function(node) node.InnerText))
+        Assert.Equal({"Müller & Co", "A<B", "A & B & C"}, load.Result.GetElementsByTagName("Name").Cast(Of XmlNode).Select(Function(node) node.InnerText))
         Assert.True(File.Exists(export & "_mod.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub LoadXMLDocKeepsTheExportWhenItCannotRepairIt()
+        Dim export = Muster & "BNK020L_SMPB_EDOKA_ADDR_FULL_20140627153241"
+        Dim lines = {"<?xml version=""1.0"" encoding=""utf-8""?>", "<Adressen>", "<Name>Müller</Name>", "</Adressen"}
+        File.WriteAllLines(export & ".xml", lines)
+        Assert.ThrowsAny(Of Exception)(AddressOf Window.LoadXMLDoc)
+        Assert.Equal(lines, File.ReadAllLines(export & ".xml"))
+
+        ' The copy fails when a folder stands in its place.
+        File.Delete(export & "_mod.xml")
+        Directory.CreateDirectory(export & "_mod.xml")
+        Assert.NotNull(Answer(Sub() Assert.ThrowsAny(Of Exception)(AddressOf Window.LoadXMLDoc)))
+        Assert.Equal(lines, File.ReadAllLines(export & ".xml"))
     End Sub
 End Class
 
