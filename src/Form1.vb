@@ -41,16 +41,15 @@ Public Class Form1
     ''' "&lt;Name&gt;M&amp;#252;ller &amp;amp; Co&lt;/Name&gt;".
     ''' </summary>
     Function parserow(ByRef s As String)
-        Dim temp As String = s
-        Dim tmpSplit() As String = temp.Split(New Char() {">"c}) 'here we use ">" as a delimeter 
+        Dim tmpSplit() As String = s.Split(New Char() {">"c}) 'here we use ">" as a delimeter 
         Dim FirstPart As String = tmpSplit(0) + ">"
         Dim EndPart As String = ""
         Dim contentPart As String = ""
         Dim zeile() As String
         If tmpSplit.Length > 2 Then  'check that we have at least something "<"
-            zeile = tmpSplit(1).ToString.Split(New Char() {"<"c})
+            zeile = tmpSplit(1).Split(New Char() {"<"c})
             If zeile.Length = 2 Then
-                EndPart = "<" + zeile(1) + EndPart + ">"
+                EndPart = "<" + zeile(1) + ">"
                 contentPart = zeile(0)
                 ' "&" must be replaced first, or the "&" of every entity added below would be
                 ' escaped again, such as "&lt;" turning into "&amp;lt;".
@@ -83,7 +82,7 @@ Public Class Form1
                 If zeile.Length = 2 Then
                     ' s1 already ends with the closing ">", so none is appended here, unlike the
                     ' first branch.
-                    EndPart = "<" + zeile(1) + EndPart
+                    EndPart = "<" + zeile(1)
                     contentPart = zeile(0)
                     contentPart = contentPart.Replace("&", "&amp;")
                     contentPart = contentPart.Replace("'", "&apos;")
