@@ -178,8 +178,7 @@ Public Class Form1
             xmlDoc.Load(filepath)
             Return xmlDoc
         Catch ex As XmlException
-            Dim lnNum As Long = ex.LineNumber
-            ReplaceSpecialChars(lnNum)
+            ReplaceSpecialChars(ex.LineNumber)
             Return LoadXMLDoc()
         End Try
     End Function
